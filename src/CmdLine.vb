@@ -142,8 +142,8 @@ Module CmdLine
                 'Check for quotes
                 Debug.WriteLine("ValueEndPos initially set to 0")
                 ValueEndPos = 0
-                ' A value starting with a quote runs to the next quote, and both quotes stay in
-                ' the stored Value, so INPUTPATH="C:\my logs\*.tlg" keeps its quotes.
+                ' A value starting with a quote runs to the next quote, and the quotes are dropped
+                ' from the stored Value, so INPUTPATH="C:\my logs\*.tlg" gives C:\my logs\*.tlg.
                 If (InStr(EqualPos + 1, CmdLine, Chr(34)) = EqualPos + 1) Then
                     'Quote found.  Look for end quote
                     Debug.WriteLine(Chr(34) & " found at position " & EqualPos + 1)
@@ -173,6 +173,7 @@ Module CmdLine
                 ' WorkString.
                 Args(ArgCount).Param = Mid(WorkString, 1, EqualPos - 1)
                 Args(ArgCount).Value = Mid(WorkString, EqualPos + 1)
+                If Args(ArgCount).Value Like Chr(34) & "*" & Chr(34) Then Args(ArgCount).Value = Mid(Args(ArgCount).Value, 2, Len(Args(ArgCount).Value) - 2)
                 Debug.WriteLine("Write to Args:" & Args(ArgCount).Param & "," & Args(ArgCount).Value)
                 Debug.WriteLine("Loop")
             End If
@@ -186,7 +187,7 @@ Module CmdLine
     ''' <summary>
     ''' Splits text with no name/value pairs into a 1-based array of tokens. Unquoted text splits on
     ''' single spaces, so two spaces in a row yield an empty token that still takes a position. A
-    ''' quoted section becomes one token with its quotes kept.
+    ''' quoted section becomes one token without its quotes.
     ''' </summary>
     Public Function ParseValuesOnly(ByVal CommandLine As String) As String()
 
@@ -246,7 +247,7 @@ Module CmdLine
             End If
 
             ' found matching quotes
-            Param = Mid(sCmd, 1, iQuotePos)
+            Param = Mid(sCmd, 2, iQuotePos - 2)
             sCmd = Trim(Mid(sCmd, iQuotePos + 1)) ' Resetthe rest of the sCmd
             ArgCount = ArgCount + 1
             ReDim Preserve Args(ArgCount)

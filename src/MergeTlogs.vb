@@ -205,7 +205,7 @@ Module MergeTlogs
         Catch ex As Exception
             ' Close errors are ignored so the original message is the one rethrown.
             Try
-                sr.Close()
+                If Not sr Is Nothing Then sr.Close()
                 sw.Close()
             Catch exi As Exception
             End Try
@@ -280,7 +280,7 @@ Module MergeTlogs
 
         Catch ex As Exception
             Try
-                fsInput.Close()
+                If Not fsInput Is Nothing Then fsInput.Close()
                 fsOutput.Close()
             Catch exi As Exception
             End Try

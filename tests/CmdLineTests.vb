@@ -7,8 +7,8 @@ Public Class CmdLineTests
 
     <Theory>
     <InlineData("a FORMAT = ARS b", "P1=a | FORMAT=ARS | P2=b")>
-    <InlineData("INPUTPATH=""C:\my logs\*.tlg"" out", "INPUTPATH=""C:\my logs\*.tlg"" | P1=out")>
-    <InlineData("""C:\my logs\*.tlg"" out", "P1=""C:\my logs\*.tlg"" | P2=out")>
+    <InlineData("INPUTPATH=""C:\my logs\*.tlg"" out", "INPUTPATH=C:\my logs\*.tlg | P1=out")>
+    <InlineData("""C:\my logs\*.tlg"" out", "P1=C:\my logs\*.tlg | P2=out")>
     <InlineData("FORMAT=ARS OUTPUTFILE=", "FORMAT=ARS | OUTPUTFILE=")>
     <InlineData("FORMAT=ARS =x OUTPUTFILE=y", "FORMAT=ARS")>
     <InlineData("a  b", "P1=a | P2= | P3=b")>

@@ -87,6 +87,21 @@ Public Class ProgramTests
         Assert.Equal({"a1"}, File.ReadAllLines(Path.Combine(m_sDir, "cf.tlg")))
     End Sub
 
+    ' Mono passes an argument with a space to the program in double quotes, as typed on Windows.
+    <Fact>
+    Public Sub QuotedPathsWithSpacesAreMerged()
+        Directory.CreateDirectory(Path.Combine(m_sDir, "my logs"))
+        File.WriteAllText(Path.Combine(m_sDir, "my logs", "one.tlg"), "a1")
+        File.WriteAllLines(Path.Combine(m_sDir, "cmd.txt"), {"INPUTPATH="".\my logs\*.tlg"" OUTPUTFILE=""cf out.tlg"""})
+        Dim sOut As String = ""
+
+        Assert.Equal(0, Run("'.\my logs\*.tlg' 'line out.tlg'", sOut))
+        Assert.Equal(0, Run("CMDFILE=cmd.txt", sOut))
+
+        Assert.Equal({"a1"}, File.ReadAllLines(Path.Combine(m_sDir, "line out.tlg")))
+        Assert.Equal({"a1"}, File.ReadAllLines(Path.Combine(m_sDir, "cf out.tlg")))
+    End Sub
+
     <Theory>
     <InlineData("'.\nodir\*.tlg' out.tlg", "Error ! Invalid input path .\nodir\*.tlg")>
     <InlineData("'.\logs\*.xyz' out.tlg", "Error ! File not found .\logs\*.xyz")>
