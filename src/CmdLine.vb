@@ -267,7 +267,7 @@ Module CmdLine
     Public Function ParseCommandFile(ByVal CommandFile As String) As CmdLineArgs()
 
 
-        Dim sws As StreamReader
+        Dim sr As StreamReader
         Dim ArgsFromCmdFile() As CmdLineArgs
         Dim CmdLine As String
         Dim ArgCount As Integer
@@ -275,9 +275,9 @@ Module CmdLine
         Dim iPos As Integer
 
         Try
-            sws = File.OpenText(CommandFile)
-            Do While sws.Peek() <> -1
-                CmdLine = Trim(sws.ReadLine())
+            sr = File.OpenText(CommandFile)
+            Do While sr.Peek() <> -1
+                CmdLine = Trim(sr.ReadLine())
                 If CmdLine > "" Then
                     ' Comment markers count only as the first character after trimming.
                     Select Case Mid(CmdLine, 1, 1)
@@ -293,12 +293,12 @@ Module CmdLine
                     End Select
                 End If
             Loop
-            sws.Close()
+            sr.Close()
         Catch ex As Exception
             ' Close errors, including when the file never opened, are ignored so the original
             ' message is rethrown.
             Try
-                sws.Close()
+                sr.Close()
             Catch exi As Exception
             End Try
             Throw New Exception(ex.Message)
