@@ -222,11 +222,10 @@ Module MergeTlogs
         Dim fsInput As FileStream
         Dim fsOutput As FileStream
         Dim iFileLen As Integer = 0
-        Dim iFillerBlocksNeeded As Integer
+        Dim iLastBlockBytes As Integer
         Dim iWork As Integer
         Dim iTransactionCount As Integer
         Dim sFileName As String
-        Dim rb(31) As Byte
         Dim br As BinaryReader
         Dim bw As BinaryWriter
 
@@ -258,9 +257,9 @@ Module MergeTlogs
                 fsInput.Close()
 
                 ' Write filler blocks if needed
-                iFillerBlocksNeeded = iFileLen Mod 256
-                If iFillerBlocksNeeded > 0 Then
-                    For iWork = iFillerBlocksNeeded To BlockInterval - 1
+                iLastBlockBytes = iFileLen Mod BlockInterval
+                If iLastBlockBytes > 0 Then
+                    For iWork = iLastBlockBytes To BlockInterval - 1
                         ' Zeros go straight to fsOutput, bypassing bw; the file data written
                         ' through bw must already be in fsOutput for the padding to follow it.
                         fsOutput.WriteByte(0)
